@@ -482,6 +482,7 @@ Public Class Cls_Impresion
                 RW("tabla_id") = ROWW("tabla_id")
                 RW("alineacion") = ROWW("alineacion")
                 RW("retorno") = ROWW("retorno")
+                RW("espacios") = ROWW("espacios")
                 dtP.Rows.Add(RW)
             Next
             RwEncabezado = dtP.Select("encabezado=true")
@@ -1292,7 +1293,7 @@ Public Class Cls_Impresion
         ElseIf cm = 2.1 Then
             Data = Data & Chr(27) & Chr(74) & Chr(95)
         ElseIf cm = 2.2 Then
-            Return (Chr(27) & Chr(74) & Chr(100))
+            Data = Data & Chr(27) & Chr(74) & Chr(100)
         ElseIf cm = 2.3 Then
             Data = Data & Chr(27) & Chr(74) & Chr(115)
         ElseIf cm = 2.4 Then

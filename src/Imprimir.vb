@@ -459,6 +459,9 @@ Public Class Imprimir
             Dim sub_K As New Entidades.SubTotales
             sub_K.Nombre = item("Nombre")
             sub_K.NombreFijo = item("Nombre")
+            ' The discount rows keep the fixed names that internal invoices print and sum.
+            If sub_K.Nombre.StartsWith("Descuento (") Then sub_K.NombreFijo = "Descuento"
+            If sub_K.Nombre = "Subtotal-Descuento" Then sub_K.NombreFijo = "SubTotalDescuento"
             ' With no discount, the SubTotal row is forced to be summed whatever the query
             ' returned.
             If sub_K.NombreFijo = "SubTotal" And ValorDescPor = 0 Then sub_K.NoSumar = False Else sub_K.NoSumar = item("sumar")

@@ -32,9 +32,11 @@ Public MustInherit Class Entorno
         formato_80col = False
         encabezados_imp_80col = ""
         encabezado_pos = 0
+        cmCorrecion_linea_TMU = 0
         nota_fc = "Nota de factura"
         nota_nc = "Nota de credito"
         Frase_del_dia = ""
+        apertura_cajon = False
     End Sub
 
     Protected Shared Function Ejecutar(ByVal sql As String, ByVal ParamArray valores() As Object) As DataSet
