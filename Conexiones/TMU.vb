@@ -10,7 +10,7 @@ Public Class TMU
     ''' The layout rows with their values. A row whose id stands for a datum of the sale or of the
     ''' customer gets that datum; any other row keeps its stored text.
     ''' </summary>
-    Public Function Datos(ByVal idCliente As Long, ByVal documento As String, ByVal cajero As String, ByVal caja As String, ByVal idTarjeta As Long, ByVal idListaPrecios As Long, ByVal personas As String, ByVal mesa As String, ByVal pagos As String, ByVal esPrecuenta As Boolean, ByVal nombreMesa As String, ByVal puntos As Double, ByVal pagado As Double, ByVal vuelto As Double) As DataTable
+    Public Function Datos(ByVal idCliente As Long, ByVal documento As String, ByVal cajero As String, ByVal caja As String, ByVal idTarjeta As Long, ByVal idMesa As Long, ByVal personas As String, ByVal mesa As String, ByVal pagos As String, ByVal esPrecuenta As Boolean, ByVal nombreMesa As String, ByVal puntos As Double, ByVal pagado As Double, ByVal vuelto As Double) As DataTable
         Dim Conexion As New cls_conexion
         Dim dt As DataTable = Conexion.Ds("select * from formato_tmu", "tmu").Tables("tmu")
         Dim dtCliente As DataTable = Conexion.Ds("select c.apellido || ' ' || c.nombre as cliente, c.cedula, " &

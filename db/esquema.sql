@@ -41,7 +41,7 @@ create table facturacion_sub_total (
     nombre_fijo text not null,
     no_sumar boolean not null default false,
     negativo boolean not null default false,
-    id_impuesto integer not null default 0,
+    id_impuesto integer,
     valor double precision not null default 0
 );
 -- valor is the rate (0.12) or, for a fixed tax, the amount a unit.

@@ -71,7 +71,7 @@ Public Class ImprimirPruebas
     Public Sub ReimpresionLeeLosSubtotalesGuardados()
         Ejecutar("insert into diccionario (palabra, traduccion) values ('Re Impresion', 'Reimpresion')")
         Dim IdFactura As Long = Ejecutar("insert into facturacion (idcliente, total) values (1, 33.6) returning id").Tables(0).Rows(0)("id")
-        Ejecutar("insert into facturacion_sub_total (id_factura, nombre, nombre_fijo, no_sumar, valor) values (@p0, 'SubTotal', 'SubTotal', false, 30), (@p0, 'IVA 12%', 'IVA', false, 3.6)", IdFactura)
+        Ejecutar("insert into facturacion_sub_total (id_factura, nombre, nombre_fijo, id_impuesto, valor) values (@p0, 'SubTotal', 'SubTotal', 0, 30), (@p0, 'IVA 12%', 'IVA', 1, 3.6)", IdFactura)
         Dim Reimpresion As Impresion.Imprimir = Imprimir(0)
         Reimpresion.ReImpresion = True
         Reimpresion.ImpresionTMU("001-001-000100", New_IdFactura:=IdFactura)
@@ -79,6 +79,19 @@ Public Class ImprimirPruebas
         Assert.Contains("   IVA 12%                          3,60", Factura)
         Assert.Contains("TOTAL:" & Space(18) & "33,60", Factura)
         Assert.Contains("**** Reimpresion ****", Factura)
+    End Sub
+
+    <Fact>
+    Public Sub ReimpresionConUnSubtotalIlegibleLoAnotaYSigueConLosLeidos()
+        Dim IdFactura As Long = Ejecutar("insert into facturacion (idcliente, total) values (1, 30) returning id").Tables(0).Rows(0)("id")
+        Ejecutar("insert into facturacion_sub_total (id_factura, nombre, nombre_fijo, id_impuesto, valor) values (@p0, 'SubTotal', 'SubTotal', 0, 30), (@p0, 'IVA 12%', 'IVA', null, 3.6)", IdFactura)
+        Dim Registro As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "errores.log")
+        IO.File.Delete(Registro)
+        Dim Reimpresion As Impresion.Imprimir = Imprimir(0)
+        Reimpresion.ReImpresion = True
+        Reimpresion.ImpresionTMU("001-001-000101", New_IdFactura:=IdFactura)
+        Assert.Contains("TOTAL:" & Space(18) & "30,00", Impreso("facturacion"))
+        Assert.Contains(vbTab & "Imprimir" & vbTab & "SubTotalesReimpresion" & vbTab, IO.File.ReadAllText(Registro))
     End Sub
 
     <Fact>
