@@ -33,7 +33,7 @@ Public Class PedidosMenu
 
     ''' <summary>
     ''' "groups,flag": the invoices the order takes, 0 for an order without items, and whether it
-    ''' pays with points.
+    ''' carries points.
     ''' </summary>
     Public Function NumMultiples(ByVal grupo As Integer, ByVal descuento As Double) As String
         Dim Grupos As Integer = If(Pedidos.Count > 0, 1, 0)
