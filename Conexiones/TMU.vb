@@ -41,12 +41,16 @@ Public Class TMU
 
     ''' <summary>Height in cm of the layout's header rows.</summary>
     Public Function RegisrosEncabezado() As Double
-        Return (New cls_conexion).Ds("select count(*) as filas from formato_tmu where encabezado=true", "filas").Tables("filas").Rows(0)("filas") * AltoFila
+        Return AltoDeFilas(True)
     End Function
 
     ''' <summary>Height in cm of the layout's footer rows.</summary>
     Public Function RegisrosPie() As Double
-        Return (New cls_conexion).Ds("select count(*) as filas from formato_tmu where encabezado=false", "filas").Tables("filas").Rows(0)("filas") * AltoFila
+        Return AltoDeFilas(False)
+    End Function
+
+    Private Function AltoDeFilas(ByVal encabezado As Boolean) As Double
+        Return (New cls_conexion).Ds("select count(*) as filas from formato_tmu where encabezado=@p0", "filas", encabezado).Tables("filas").Rows(0)("filas") * AltoFila
     End Function
 
     ''' <summary>
