@@ -2,7 +2,8 @@ Imports System.Runtime.InteropServices
 Imports System.Text
 ''' <summary>
 ''' Raw printing through the Windows spooler: the text goes to the printer as it is, with its
-''' ESC/POS commands, in the Windows ANSI code page 1252.
+''' ESC/POS commands, in the Windows ANSI code page 1252; a character from U+0080 to U+009F, the
+''' number of a place in the printer's character table, goes as the byte of that number.
 ''' </summary>
 Public Class RawPrinterHelper
     <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Ansi)>
@@ -45,7 +46,7 @@ Public Class RawPrinterHelper
     ''' refuses any step.
     ''' </summary>
     Public Shared Function SendStringToPrinter(ByVal szPrinterName As String, ByVal szString As String) As Boolean
-        Dim Bytes() As Byte = Encoding.GetEncoding(1252).GetBytes(szString)
+        Dim Bytes() As Byte = szString.SelectMany(Function(Caracter) If(AscW(Caracter) >= &H80 AndAlso AscW(Caracter) <= &H9F, {CByte(AscW(Caracter))}, Encoding.GetEncoding(1252).GetBytes(Caracter))).ToArray()
         Dim pBytes As IntPtr = Marshal.AllocCoTaskMem(Bytes.Length)
         Dim hPrinter As IntPtr
         Dim dwWritten As Integer = 0

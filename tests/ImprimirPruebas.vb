@@ -34,6 +34,16 @@ Public Class ImprimirPruebas
     End Sub
 
     <Fact>
+    Public Sub LetraConTildeLlegaComoSuNumeroEnLaTablaDeLaImpresora()
+        Dim Factura As New Impresion.Imprimir
+        Factura.PedidosRealizados = Pedido(Item(1, "Café", 1, 1.25))
+        Factura.PedidosRealizados.ListaDeSubtotales = Factura.AgregarDescuentoPor(0, Controles.Enumerados.DescuentoSobre.SubTotal, Factura.PedidosRealizados)
+        Factura.ImpresionTMU("001-001-000124", "Efectivo", 1, "Ana")
+        Dim Bytes As String = Text.Encoding.GetEncoding(28591).GetString(IO.File.ReadAllBytes(IO.Path.Combine(Impresoras, "facturacion")))
+        Assert.Contains("Caf" & Chr(27) & "R" & Chr(0) & ChrW(130) & " ", Bytes)
+    End Sub
+
+    <Fact>
     Public Sub PrecuentaConTituloMesaItemsYPropina()
         Imprimir(0).ImpresionTMUPrecuenta(1, 0, 3, "Luis", "Terraza 3")
         Dim Precuenta As String = Impreso("precuenta")
