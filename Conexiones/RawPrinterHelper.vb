@@ -46,7 +46,8 @@ Public Class RawPrinterHelper
     ''' refuses any step.
     ''' </summary>
     Public Shared Function SendStringToPrinter(ByVal szPrinterName As String, ByVal szString As String) As Boolean
-        Dim Bytes() As Byte = szString.SelectMany(Function(Caracter) If(AscW(Caracter) >= &H80 AndAlso AscW(Caracter) <= &H9F, {CByte(AscW(Caracter))}, Encoding.GetEncoding(1252).GetBytes(Caracter))).ToArray()
+        Dim Ansi As Encoding = Encoding.GetEncoding(1252)
+        Dim Bytes() As Byte = szString.SelectMany(Function(Caracter) If(AscW(Caracter) >= &H80 AndAlso AscW(Caracter) <= &H9F, {CByte(AscW(Caracter))}, Ansi.GetBytes(Caracter))).ToArray()
         Dim pBytes As IntPtr = Marshal.AllocCoTaskMem(Bytes.Length)
         Dim hPrinter As IntPtr
         Dim dwWritten As Integer = 0

@@ -43,11 +43,11 @@ Public MustInherit Class Entorno
         Return (New Conexiones.cls_conexion).Ds(sql, "datos", valores)
     End Function
 
-    ''' <summary>What reached the stand-in printer, decoded as the printer reads it.</summary>
+    ''' <summary>What reached the stand-in printer, each byte as the character of its number.</summary>
     Protected Function Impreso(ByVal impresora As String) As String
         Dim Archivo As String = Path.Combine(Impresoras, impresora)
         If Not File.Exists(Archivo) Then Return ""
-        Return File.ReadAllText(Archivo, Encoding.GetEncoding(1252))
+        Return File.ReadAllText(Archivo, Encoding.GetEncoding(28591))
     End Function
 
     ''' <summary>An order of the given items.</summary>

@@ -39,8 +39,7 @@ Public Class ImprimirPruebas
         Factura.PedidosRealizados = Pedido(Item(1, "Café", 1, 1.25))
         Factura.PedidosRealizados.ListaDeSubtotales = Factura.AgregarDescuentoPor(0, Controles.Enumerados.DescuentoSobre.SubTotal, Factura.PedidosRealizados)
         Factura.ImpresionTMU("001-001-000124", "Efectivo", 1, "Ana")
-        Dim Bytes As String = Text.Encoding.GetEncoding(28591).GetString(IO.File.ReadAllBytes(IO.Path.Combine(Impresoras, "facturacion")))
-        Assert.Contains("Caf" & Chr(27) & "R" & Chr(0) & ChrW(130) & " ", Bytes)
+        Assert.Contains("Caf" & Chr(27) & "R" & Chr(0) & ChrW(130) & " ", Impreso("facturacion"))
     End Sub
 
     <Fact>
