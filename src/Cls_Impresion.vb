@@ -52,17 +52,17 @@ Public Class Cls_Impresion
                 MsgBox(ro("campos").ToString)
             Next
             For Each row As DataRow In rowseccione1
-                IIf(row("tipoletra").ToString Is Nothing, tipoletra = "Arial", tipoletra = row("tipoletra").ToString)
-                IIf(row("nombre").ToString Is Nothing, nombre = "", tipoletra = row("nombre").ToString)
-                IIf(row("tamanoletra").ToString Is Nothing, tamanoletra = 9, tamanoletra = Convert.ToSingle(row("tamanoletra").ToString))
-                IIf(row("posicionx").ToString Is Nothing, posicionx = 0, posicionx = Convert.ToSingle(row("posicionx").ToString))
-                IIf(row("posiciony").ToString Is Nothing, posiciony = 0, posiciony = Convert.ToSingle(row("posiciony").ToString))
-                IIf(row("ancho").ToString Is Nothing, ancho = 0, ancho = Convert.ToSingle(row("ancho").ToString))
-                IIf(row("alto").ToString Is Nothing, alto = 0, alto = Convert.ToSingle(row("alto").ToString))
-                IIf(row("esetiqueta").ToString Is Nothing, esetiqueta = 0, esetiqueta = row("esetiqueta").ToString)
-                IIf(row("esnegrita").ToString Is Nothing, esnegrita = 0, esnegrita = row("esnegrita").ToString)
-                IIf(row("escursiva").ToString Is Nothing, escursiva = 0, escursiva = row("escursiva").ToString)
-                IIf(row("tienesubrayado").ToString Is Nothing, tienesubrayado = 0, tienesubrayado = row("tienesubrayado").ToString)
+                tipoletra = IIf(row("tipoletra").ToString Is Nothing, "Arial", row("tipoletra").ToString)
+                nombre = IIf(row("nombre").ToString Is Nothing, "", row("nombre").ToString)
+                tamanoletra = IIf(row("tamanoletra").ToString Is Nothing, 9, Convert.ToSingle(row("tamanoletra").ToString))
+                posicionx = IIf(row("posicionx").ToString Is Nothing, 0, Convert.ToSingle(row("posicionx").ToString))
+                posiciony = IIf(row("posiciony").ToString Is Nothing, 0, Convert.ToSingle(row("posiciony").ToString))
+                ancho = IIf(row("ancho").ToString Is Nothing, 0, Convert.ToSingle(row("ancho").ToString))
+                alto = IIf(row("alto").ToString Is Nothing, 0, Convert.ToSingle(row("alto").ToString))
+                esetiqueta = IIf(row("esetiqueta").ToString Is Nothing, 0, row("esetiqueta").ToString)
+                esnegrita = IIf(row("esnegrita").ToString Is Nothing, 0, row("esnegrita").ToString)
+                escursiva = IIf(row("escursiva").ToString Is Nothing, 0, row("escursiva").ToString)
+                tienesubrayado = IIf(row("tienesubrayado").ToString Is Nothing, 0, row("tienesubrayado").ToString)
 
                 Dim estilo As FontStyle = FontStyle.Regular
                 If esnegrita Then
@@ -89,17 +89,17 @@ Public Class Cls_Impresion
                 MsgBox(ro2("campos").ToString)
             Next
             For Each row2 As DataRow In rowseccione2
-                IIf(row2("tipoletra").ToString Is Nothing, tipoletra = "Arial", tipoletra = row2("tipoletra").ToString)
-                IIf(row2("nombre").ToString Is Nothing, nombre = "", tipoletra = row2("nombre").ToString)
-                IIf(row2("tamanoletra").ToString Is Nothing, tamanoletra = 9, tamanoletra = Convert.ToSingle(row2("tamanoletra").ToString))
-                IIf(row2("posicionx").ToString Is Nothing, posicionx = 0, posicionx = Convert.ToSingle(row2("posicionx").ToString))
-                IIf(row2("posiciony").ToString Is Nothing, posiciony = 0, posiciony = Convert.ToSingle(row2("posiciony").ToString))
-                IIf(row2("ancho").ToString Is Nothing, ancho = 0, ancho = Convert.ToSingle(row2("ancho").ToString))
-                IIf(row2("alto").ToString Is Nothing, alto = 0, alto = Convert.ToSingle(row2("alto").ToString))
-                IIf(row2("esetiqueta").ToString Is Nothing, esetiqueta = 0, esetiqueta = row2("esetiqueta").ToString)
-                IIf(row2("esnegrita").ToString Is Nothing, esnegrita = 0, esnegrita = row2("esnegrita").ToString)
-                IIf(row2("escursiva").ToString Is Nothing, escursiva = 0, escursiva = row2("escursiva").ToString)
-                IIf(row2("tienesubrayado").ToString Is Nothing, tienesubrayado = 0, tienesubrayado = row2("tienesubrayado").ToString)
+                tipoletra = IIf(row2("tipoletra").ToString Is Nothing, "Arial", row2("tipoletra").ToString)
+                nombre = IIf(row2("nombre").ToString Is Nothing, "", row2("nombre").ToString)
+                tamanoletra = IIf(row2("tamanoletra").ToString Is Nothing, 9, Convert.ToSingle(row2("tamanoletra").ToString))
+                posicionx = IIf(row2("posicionx").ToString Is Nothing, 0, Convert.ToSingle(row2("posicionx").ToString))
+                posiciony = IIf(row2("posiciony").ToString Is Nothing, 0, Convert.ToSingle(row2("posiciony").ToString))
+                ancho = IIf(row2("ancho").ToString Is Nothing, 0, Convert.ToSingle(row2("ancho").ToString))
+                alto = IIf(row2("alto").ToString Is Nothing, 0, Convert.ToSingle(row2("alto").ToString))
+                esetiqueta = IIf(row2("esetiqueta").ToString Is Nothing, 0, row2("esetiqueta").ToString)
+                esnegrita = IIf(row2("esnegrita").ToString Is Nothing, 0, row2("esnegrita").ToString)
+                escursiva = IIf(row2("escursiva").ToString Is Nothing, 0, row2("escursiva").ToString)
+                tienesubrayado = IIf(row2("tienesubrayado").ToString Is Nothing, 0, row2("tienesubrayado").ToString)
 
                 Dim estilo1 As FontStyle = FontStyle.Regular
                 If esnegrita Then
@@ -127,17 +127,17 @@ Public Class Cls_Impresion
                 MsgBox(ro3("campos").ToString)
             Next
             For Each row3 As DataRow In rowseccione3
-                IIf(row3("tipoletra").ToString Is Nothing, tipoletra = "Arial", tipoletra = row3("tipoletra").ToString)
-                IIf(row3("nombre").ToString Is Nothing, nombre = "", tipoletra = row3("nombre").ToString)
-                IIf(row3("tamanoletra").ToString Is Nothing, tamanoletra = 9, tamanoletra = Convert.ToSingle(row3("tamanoletra").ToString))
-                IIf(row3("posicionx").ToString Is Nothing, posicionx = 0, posicionx = Convert.ToSingle(row3("posicionx").ToString))
-                IIf(row3("posiciony").ToString Is Nothing, posiciony = 0, posiciony = Convert.ToSingle(row3("posiciony").ToString))
-                IIf(row3("ancho").ToString Is Nothing, ancho = 0, ancho = Convert.ToSingle(row3("ancho").ToString))
-                IIf(row3("alto").ToString Is Nothing, alto = 0, alto = Convert.ToSingle(row3("alto").ToString))
-                IIf(row3("esetiqueta").ToString Is Nothing, esetiqueta = 0, esetiqueta = row3("esetiqueta").ToString)
-                IIf(row3("esnegrita").ToString Is Nothing, esnegrita = 0, esnegrita = row3("esnegrita").ToString)
-                IIf(row3("escursiva").ToString Is Nothing, escursiva = 0, escursiva = row3("escursiva").ToString)
-                IIf(row3("tienesubrayado").ToString Is Nothing, tienesubrayado = 0, tienesubrayado = row3("tienesubrayado").ToString)
+                tipoletra = IIf(row3("tipoletra").ToString Is Nothing, "Arial", row3("tipoletra").ToString)
+                nombre = IIf(row3("nombre").ToString Is Nothing, "", row3("nombre").ToString)
+                tamanoletra = IIf(row3("tamanoletra").ToString Is Nothing, 9, Convert.ToSingle(row3("tamanoletra").ToString))
+                posicionx = IIf(row3("posicionx").ToString Is Nothing, 0, Convert.ToSingle(row3("posicionx").ToString))
+                posiciony = IIf(row3("posiciony").ToString Is Nothing, 0, Convert.ToSingle(row3("posiciony").ToString))
+                ancho = IIf(row3("ancho").ToString Is Nothing, 0, Convert.ToSingle(row3("ancho").ToString))
+                alto = IIf(row3("alto").ToString Is Nothing, 0, Convert.ToSingle(row3("alto").ToString))
+                esetiqueta = IIf(row3("esetiqueta").ToString Is Nothing, 0, row3("esetiqueta").ToString)
+                esnegrita = IIf(row3("esnegrita").ToString Is Nothing, 0, row3("esnegrita").ToString)
+                escursiva = IIf(row3("escursiva").ToString Is Nothing, 0, row3("escursiva").ToString)
+                tienesubrayado = IIf(row3("tienesubrayado").ToString Is Nothing, 0, row3("tienesubrayado").ToString)
 
                 Dim estilo2 As FontStyle = FontStyle.Regular
                 If esnegrita Then
@@ -256,7 +256,7 @@ Public Class Cls_Impresion
                 TotalEfectivo += row("Valor")
             End If
         Next
-        NuevoSaldo = TotalFactura + TotalCheques
+        NuevoSaldo = TotalFactura - (TotalEfectivo + TotalCheques + Vuelto)
 
         str = str & Chr(27) & Chr(33) & Chr(1) & "Total Factura:" & Format(TotalFactura, Controles.Enumerados.FormatoNum_1) & Chr(27) & Chr(33) & Chr(1) & Chr(13) & Chr(10)
         str = str & Chr(27) & Chr(33) & Chr(1) & "Valor Abonado:" & Format(ValorCancelado, Controles.Enumerados.FormatoNum_1) & Chr(27) & Chr(33) & Chr(1) & Chr(13) & Chr(10)
@@ -1275,7 +1275,7 @@ Public Class Cls_Impresion
         ElseIf cm = 1.2 Then
             Data = Data & Chr(27) & Chr(74) & Chr(50)
         ElseIf cm = 1.3 Then
-            Data = Data & Chr(27) & Chr(74) & Chr(65)
+            Data = Data & Chr(27) & Chr(74) & Chr(55)
         ElseIf cm = 1.4 Then
             Data = Data & Chr(27) & Chr(74) & Chr(60)
         ElseIf cm = 1.5 Then
@@ -1688,6 +1688,7 @@ Public Class Cls_Impresion
                     detalle = detalle & Pedido
                     Dim NotaF As String = ""
                     Dim Entrada As Integer = 0
+                    Dim LineaSinComandos As String = Linea
                     For Each notilla As String In CType(pedi, Controles.FormuladoSimple).Notas
                         If notilla.Length < 26 Then
                             NotaF = NotaF & notilla & vbCrLf
@@ -1703,9 +1704,8 @@ Public Class Cls_Impresion
 
                                     If Entrada = 1 Then
                                         NotaF = NotaF & Linea & Pri.Trim & vbCrLf
-                                        ' This rewrites the indent prefix itself, so every later
-                                        ' wrapped note line in this call carries the extra
-                                        ' commands.
+                                        ' The later wrapped note lines of this pizza carry the
+                                        ' extra commands; the prefix is restored after its notes.
                                         Linea = Chr(27) & Chr(68) & Chr(0) & Chr(12) & Chr(27) & Chr(72) & Linea
                                     Else
                                         NotaF = NotaF & Linea & Pri.Trim & vbCrLf
@@ -1722,6 +1722,7 @@ Public Class Cls_Impresion
                         End If
                     Next
                     detalle = detalle & NotaF
+                    Linea = LineaSinComandos
                 End If
                 ' Pizzas and plain items are routed by the item's own Comanderas, with no routing
                 ' per add-on.
