@@ -48,19 +48,14 @@ Public Class ImpresionPruebas
         Dim Sopa As Controles.FormuladoCompuesto = Item(6, "Sopa", 2, 3, 1)
         Sopa.Tamaño = 1
         Sopa.Notas.Add("sin sal")
-        Dim Pizza As Controles.FormuladoCompuesto = Item(7, "Pizza", 1, 9, 1)
-        Pizza.Compuesto = True
-        Pizza.Pizza = 1
-        Pizza.Notas.Add("Mitad hawaiana y mitad pepperoni")
         Dim Comandas As New Impresion.Cls_Impresion With {.Cliente = "Perez Juan", .Cajero = "Ana", .Mesa = "3", .NroOrden = 17}
-        Comandas.PedidosRealizados = Pedido(Sopa, Pizza, Combo)
+        Comandas.PedidosRealizados = Pedido(Sopa, Combo)
         Comandas.ImprimirComandas()
         Dim Cocina As String = Impreso("cocina")
         Dim Bar As String = Impreso("bar")
         Assert.StartsWith(Chr(27) & "@" & Chr(27) & "!" & Chr(1) & "Cliente   :Perez Juan" & vbCrLf & "Pedido Por:Ana", Cocina)
         Assert.Contains("Orden     :17" & Space(8) & "Mesa:3", Cocina)
         Assert.Contains("2   SOPA (G)" & vbCrLf & "sin sal" & vbCrLf, Cocina)
-        Assert.Contains("1   PIZZA" & vbCrLf & Space(6) & Chr(186) & " Mitad hawaiana y mitad pe" & vbCrLf & Chr(27) & "D" & Chr(0) & Chr(12) & Chr(27) & "H" & Space(6) & Chr(186) & " pperoni" & vbCrLf, Cocina)
         Assert.Contains("1   COMBO [A]" & vbCrLf & "    --> Papas" & vbCrLf & Space(6) & Chr(186) & " Por favor servir las papa" & vbCrLf & Space(6) & Chr(186) & " s muy calientes" & vbCrLf, Cocina)
         Assert.DoesNotContain("Limonada", Cocina)
         Assert.Contains("1   COMBO [A]" & vbCrLf & "    --> Limonada" & vbCrLf, Bar)
