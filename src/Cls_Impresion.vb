@@ -13,7 +13,7 @@ Imports Variables
 ''' </summary>
 Public Class Cls_Impresion
     Private iddiseno As Int32 = 0
-    Dim conexioness As New cls_conexion()
+    Dim conexion As New cls_conexion()
     Private tipoletra As String = ""
     Private nombre As String = ""
     Private tamanoletra As Single = 9
@@ -42,10 +42,10 @@ Public Class Cls_Impresion
     ''' reports a single page.
     ''' </summary>
     Private Sub imprimiendo_pagina(ByVal sender As Object, e As System.Drawing.Printing.PrintPageEventArgs)
-        Dim dsss As DataSet = conexioness.Ds("select * from detalledisenofactura where iddisenofactura=" & iddiseno, "select * from impresion_factura(" & iddiseno & ") as (seccion text,campos text) order by seccion", "detalledisenofactura", "secciones")
-        If dsss.Tables.Count > 0 Then
-            Dim rowseccione1() As DataRow = dsss.Tables("detalledisenofactura").Select("seccion=1")
-            Dim rowsecciones() As DataRow = dsss.Tables("secciones").Select("seccion=1")
+        Dim dsDiseno As DataSet = conexion.Ds("select * from detalledisenofactura where iddisenofactura=" & iddiseno, "select * from impresion_factura(" & iddiseno & ") as (seccion text,campos text) order by seccion", "detalledisenofactura", "secciones")
+        If dsDiseno.Tables.Count > 0 Then
+            Dim rowseccione1() As DataRow = dsDiseno.Tables("detalledisenofactura").Select("seccion=1")
+            Dim rowsecciones() As DataRow = dsDiseno.Tables("secciones").Select("seccion=1")
             ' Shows each section's field list in a message box before that section's fields are
             ' drawn.
             For Each ro As DataRow In rowsecciones
@@ -83,8 +83,8 @@ Public Class Cls_Impresion
 
                 End If
             Next
-            Dim rowseccione2() As DataRow = dsss.Tables("detalledisenofactura").Select("seccion=2")
-            Dim rowsecciones2() As DataRow = dsss.Tables("secciones").Select("seccion=2")
+            Dim rowseccione2() As DataRow = dsDiseno.Tables("detalledisenofactura").Select("seccion=2")
+            Dim rowsecciones2() As DataRow = dsDiseno.Tables("secciones").Select("seccion=2")
             For Each ro2 As DataRow In rowsecciones2
                 MsgBox(ro2("campos").ToString)
             Next
@@ -121,8 +121,8 @@ Public Class Cls_Impresion
                 End If
             Next
 
-            Dim rowseccione3() As DataRow = dsss.Tables("detalledisenofactura").Select("seccion=3")
-            Dim rowsecciones3() As DataRow = dsss.Tables("secciones").Select("seccion=3")
+            Dim rowseccione3() As DataRow = dsDiseno.Tables("detalledisenofactura").Select("seccion=3")
+            Dim rowsecciones3() As DataRow = dsDiseno.Tables("secciones").Select("seccion=3")
             For Each ro3 As DataRow In rowsecciones3
                 MsgBox(ro3("campos").ToString)
             Next
@@ -205,9 +205,9 @@ Public Class Cls_Impresion
         Dim dtPagos As DataTable = Ds.Tables("Pagos")
 
         Dim LineaDetalleFacturaX As String = ""
-        Dim LineaDetalleFacutraY As String = ""
+        Dim LineaDetalleFacturaY As String = ""
         Dim LineaBlanca As String = ""
-        Dim LineaBlancaFacutra As String = ""
+        Dim LineaBlancaFactura As String = ""
         Dim CantEspDetFacX As Integer = 12
         Dim str As String
         Dim TotalFactura As Double
@@ -217,16 +217,16 @@ Public Class Cls_Impresion
         Dim Vuelto As Double = 0
         For i = 1 To 40
             LineaDetalleFacturaX = LineaDetalleFacturaX & Chr(205)
-            LineaDetalleFacutraY = LineaDetalleFacutraY & Chr(196)
+            LineaDetalleFacturaY = LineaDetalleFacturaY & Chr(196)
         Next
         ' ESC R 0 selects the international character set before the rule characters are printed.
         LineaDetalleFacturaX = Chr(27) & Chr(82) & Chr(0) & LineaDetalleFacturaX
         For i = 1 To CantEspDetFacX
             LineaBlanca = LineaBlanca & Chr(205)
-            LineaBlancaFacutra = LineaBlancaFacutra & Chr(196)
+            LineaBlancaFactura = LineaBlancaFactura & Chr(196)
         Next
         LineaBlanca = Chr(27) & Chr(82) & Chr(0) & LineaBlanca
-        LineaBlancaFacutra = Chr(27) & Chr(82) & Chr(0) & LineaBlancaFacutra
+        LineaBlancaFactura = Chr(27) & Chr(82) & Chr(0) & LineaBlancaFactura
         str = ""
         ' ESC @ resets the printer, and ESC ! 1 then selects the small font used as the normal
         ' style on these slips.
@@ -303,9 +303,9 @@ Public Class Cls_Impresion
         Dim anchoTextoEnFactura As Integer = 21
         Dim TMU As New Conexiones.TMU
         Dim LineaDetalleFacturaX As String = ""
-        Dim LineaDetalleFacutraY As String = ""
+        Dim LineaDetalleFacturaY As String = ""
         Dim LineaBlanca As String = ""
-        Dim LineaBlancaFacutra As String = ""
+        Dim LineaBlancaFactura As String = ""
         Dim CantEspDetFacX As Integer = 12
         Dim arreglo_str(4, 3) As String
         Dim Linea As String
@@ -347,22 +347,22 @@ Public Class Cls_Impresion
 
         For i = 1 To CantidadDeLineasConsumos
             LineaDetalleFacturaX = LineaDetalleFacturaX & Chr(205)
-            LineaDetalleFacutraY = LineaDetalleFacutraY & Chr(196)
+            LineaDetalleFacturaY = LineaDetalleFacturaY & Chr(196)
         Next
         LineaDetalleFacturaX = Chr(27) & Chr(82) & Chr(0) & LineaDetalleFacturaX
         ' The Y line built above is replaced here by the credit-note or invoice note text, which
         ' is printed after the totals.
         If EsNotaDeCredito Then
-            LineaDetalleFacutraY = nota_nc
+            LineaDetalleFacturaY = nota_nc
         Else
-            LineaDetalleFacutraY = nota_fc
+            LineaDetalleFacturaY = nota_fc
         End If
         For i = 1 To CantEspDetFacX
             LineaBlanca = LineaBlanca & Chr(205)
-            LineaBlancaFacutra = LineaBlancaFacutra & Chr(196)
+            LineaBlancaFactura = LineaBlancaFactura & Chr(196)
         Next
         LineaBlanca = Chr(27) & Chr(82) & Chr(0) & LineaBlanca
-        LineaBlancaFacutra = Chr(27) & Chr(82) & Chr(0) & LineaBlancaFacutra
+        LineaBlancaFactura = Chr(27) & Chr(82) & Chr(0) & LineaBlancaFactura
 
         longitudEspaciosLineaNotaCr = 2.1
 
@@ -427,14 +427,14 @@ Public Class Cls_Impresion
         dt = dv.ToTable
 
         Dim RwEncabezado() As DataRow
-        Dim RwEnbódio() As DataRow
+        Dim RwPie() As DataRow
 
         ' Invoices split rows into header and footer by the encabezado flag. A pre-bill rebuilds
         ' only header rows behind a centred "Precuenta" title, with the table name replacing the
         ' row whose id is 8. No footer rows are printed.
         If Not EsPrecuenta Then
             RwEncabezado = dt.Select("encabezado=true")
-            RwEnbódio = dt.Select("encabezado=false")
+            RwPie = dt.Select("encabezado=false")
         Else
             Dim dtP As New DataTable
             Dim RwEncabezado1() As DataRow
@@ -486,7 +486,7 @@ Public Class Cls_Impresion
                 dtP.Rows.Add(RW)
             Next
             RwEncabezado = dtP.Select("encabezado=true")
-            RwEnbódio = Nothing
+            RwPie = Nothing
         End If
 
         ' With no header rows, the header block is skipped and the item titles follow directly.
@@ -584,29 +584,29 @@ Public Class Cls_Impresion
                 Else
                     newlinea = vbCrLf
                 End If
-                Dim espacioa_ruc_Consumidor As String = ""
-                Dim espacioa_ruc_Consumidor_V As String = ""
+                Dim espacio_ruc_Consumidor As String = ""
+                Dim espacio_ruc_Consumidor_V As String = ""
                 ' CI/RUC fields are relabelled by value length: 13 characters prints as RUC,
                 ' anything else as CI. Spaces then push the current date to the right. Example on
                 ' 40 columns: RUC gets 40-21-16 = 3 spaces and CI gets 40-21-13 = 6.
                 If etqt = "CI/RUC" Then
                     If vlr.Length = 13 Then 'ruc
                         etiqueta = etiqueta.Replace("CI/RUC", "RUC")
-                        espacioa_ruc_Consumidor = Space(CantidadDeLineasConsumos - 21 - 16)
+                        espacio_ruc_Consumidor = Space(CantidadDeLineasConsumos - 21 - 16)
                     Else
                         etiqueta = etiqueta.Replace("CI/RUC", "CI")
-                        espacioa_ruc_Consumidor = Space(CantidadDeLineasConsumos - 21 - 13)
+                        espacio_ruc_Consumidor = Space(CantidadDeLineasConsumos - 21 - 13)
                     End If
-                    espacioa_ruc_Consumidor_V = espacioa_ruc_Consumidor & Format(Now, "dd/MM/yyyy hh:mm")
+                    espacio_ruc_Consumidor_V = espacio_ruc_Consumidor & Format(Now, "dd/MM/yyyy hh:mm")
                 Else
-                    espacioa_ruc_Consumidor_V = ""
+                    espacio_ruc_Consumidor_V = ""
                 End If
 
                 If etiqueta <> "" Then
-                    ClienteAdicionalSistema = ClienteAdicionalSistema & espacioEti_Va & Space(espaciosAdicionales) & etiqueta & ":" & valor & espacioa_ruc_Consumidor_V & newlinea
+                    ClienteAdicionalSistema = ClienteAdicionalSistema & espacioEti_Va & Space(espaciosAdicionales) & etiqueta & ":" & valor & espacio_ruc_Consumidor_V & newlinea
 
                 Else
-                    ClienteAdicionalSistema = ClienteAdicionalSistema & espacioEti_Va & Space(espaciosAdicionales) & valor & espacioa_ruc_Consumidor_V & newlinea
+                    ClienteAdicionalSistema = ClienteAdicionalSistema & espacioEti_Va & Space(espaciosAdicionales) & valor & espacio_ruc_Consumidor_V & newlinea
 
                 End If
             Next
@@ -699,8 +699,8 @@ Public Class Cls_Impresion
                         secuencia.Add(subtotal_s)
                         Linea = Me.Linea(secuencia)
                         ClienteAdicionalSistema = ClienteAdicionalSistema & Linea & vbCrLf
-                        For Each aggregados As Controles.FormuladoSimple In CType(ped, Controles.FormuladoCompuesto).Agredados
-                            Dim nombre_producto As String = aggregados.Formulado
+                        For Each agregado As Controles.FormuladoSimple In CType(ped, Controles.FormuladoCompuesto).Agredados
+                            Dim nombre_producto As String = agregado.Formulado
                             If nombre_producto.Length > 18 Then nombre_producto = nombre_producto.Substring(0, 18)
                             ' Add-on lines are indented by 5 minus the length of the quantity
                             ' text, so the quantity text must be at most five characters or Space
@@ -712,8 +712,8 @@ Public Class Cls_Impresion
                         Dim precio As Double = CType(ped, Controles.FormuladoSimple).Precio
                         precio = precio * CType(ped, FormuladoSimple).Multi
                         Dim precioAgregado As Double = 0
-                        For Each aggregados As Controles.FormuladoSimple In CType(ped, Controles.FormuladoCompuesto).Agredados
-                            precioAgregado = precioAgregado + (aggregados.Precio * aggregados.Cantidad)
+                        For Each agregado As Controles.FormuladoSimple In CType(ped, Controles.FormuladoCompuesto).Agredados
+                            precioAgregado = precioAgregado + (agregado.Precio * agregado.Cantidad)
                         Next
                         Dim NuevoPrecio As Double = precio + precioAgregado
                         Dim subtotal As Double = NuevoPrecio * cantidad
@@ -726,16 +726,16 @@ Public Class Cls_Impresion
                         secuencia.Add(subtotal_s)
                         Linea = Me.Linea(secuencia)
                         ClienteAdicionalSistema = ClienteAdicionalSistema & Linea & vbCrLf
-                        For Each aggregados As Controles.FormuladoSimple In CType(ped, Controles.FormuladoCompuesto).Agredados
-                            Dim nombre_producto As String = aggregados.Formulado
+                        For Each agregado As Controles.FormuladoSimple In CType(ped, Controles.FormuladoCompuesto).Agredados
+                            Dim nombre_producto As String = agregado.Formulado
                             If nombre_producto.Length > 18 Then nombre_producto = nombre_producto.Substring(0, 18)
                             ClienteAdicionalSistema = ClienteAdicionalSistema & Space(5 - cantidad.ToString.Trim.Length) & " --> " & nombre_producto.Trim & vbCrLf
                         Next
                     ElseIf CType(ped, Controles.FormuladoSimple).PrecioFormulado = 2 Then
                         Dim precio As Double = 0 ' precio de la tabla
                         Dim preciocombinado As Double = 0 ' precio de la tabla
-                        For Each aggregados As Controles.FormuladoSimple In CType(ped, Controles.FormuladoCompuesto).Agredados
-                            preciocombinado = preciocombinado + (aggregados.Precio * aggregados.Cantidad)
+                        For Each agregado As Controles.FormuladoSimple In CType(ped, Controles.FormuladoCompuesto).Agredados
+                            preciocombinado = preciocombinado + (agregado.Precio * agregado.Cantidad)
                         Next
                         Dim NuevoPrecio As Double = precio + preciocombinado
                         Dim subtotal As Double = NuevoPrecio * cantidad
@@ -748,8 +748,8 @@ Public Class Cls_Impresion
                         secuencia.Add(subtotal_s)
                         Linea = Me.Linea(secuencia)
                         ClienteAdicionalSistema = ClienteAdicionalSistema & Linea & vbCrLf
-                        For Each aggregados As Controles.FormuladoSimple In CType(ped, Controles.FormuladoCompuesto).Agredados
-                            Dim nombre_producto As String = aggregados.Formulado
+                        For Each agregado As Controles.FormuladoSimple In CType(ped, Controles.FormuladoCompuesto).Agredados
+                            Dim nombre_producto As String = agregado.Formulado
                             If nombre_producto.Length > 18 Then nombre_producto = nombre_producto.Substring(0, 18)
                             ClienteAdicionalSistema = ClienteAdicionalSistema & Space(5 - cantidad.ToString.Trim.Length) & " --> " & nombre_producto.Trim & vbCrLf
                         Next
@@ -850,10 +850,10 @@ Public Class Cls_Impresion
             If Not SinEncabezadosNiLineasEnImprsion Then
                 ' The short rule is placed so that it ends at the line edge: 28 spaces plus 12
                 ' characters is 40, with 40 more spaces added in 80-column mode.
-                ClienteAdicionalSistema = ClienteAdicionalSistema & Space(40) & Space(largoTotalDeLinea - 12) & LineaBlancaFacutra & vbCrLf
+                ClienteAdicionalSistema = ClienteAdicionalSistema & Space(40) & Space(largoTotalDeLinea - 12) & LineaBlancaFactura & vbCrLf
             End If
         Else
-            ClienteAdicionalSistema = ClienteAdicionalSistema & DesplazamientoClienteManual & Space(largoTotalDeLinea - 12) & LineaBlancaFacutra & vbCrLf
+            ClienteAdicionalSistema = ClienteAdicionalSistema & DesplazamientoClienteManual & Space(largoTotalDeLinea - 12) & LineaBlancaFactura & vbCrLf
         End If
 
         ' A subtotal marked Negativo is subtracted. Any other subtotal is added to both running
@@ -985,7 +985,7 @@ Public Class Cls_Impresion
 
         If Not EsPrecuenta Then
             If formato_80col Then
-                ClienteAdicionalSistema = ClienteAdicionalSistema & Chr(27) & Chr(97) & Chr(0) & LineaDetalleFacutraY & vbCrLf
+                ClienteAdicionalSistema = ClienteAdicionalSistema & Chr(27) & Chr(97) & Chr(0) & LineaDetalleFacturaY & vbCrLf
             Else
                 ' The value label ends with a carriage return only, and the amount then follows
                 ' with centred justification.
@@ -993,7 +993,7 @@ Public Class Cls_Impresion
                 ClienteAdicionalSistema = ClienteAdicionalSistema & Chr(27) & Chr(97) & Chr(1) & Format(Pagado, Controles.Enumerados.FormatoNum_1) & vbCrLf
                 ClienteAdicionalSistema = ClienteAdicionalSistema & Chr(27) & Chr(97) & Chr(0) & Traduccion.Palabra("Valor Cambio") & " :" & Chr(13)
                 ClienteAdicionalSistema = ClienteAdicionalSistema & Chr(27) & Chr(97) & Chr(1) & Format(Vuelto, Controles.Enumerados.FormatoNum_1) & vbCrLf
-                ClienteAdicionalSistema = ClienteAdicionalSistema & Chr(27) & Chr(97) & Chr(0) & LineaDetalleFacutraY & vbCrLf
+                ClienteAdicionalSistema = ClienteAdicionalSistema & Chr(27) & Chr(97) & Chr(0) & LineaDetalleFacturaY & vbCrLf
             End If
         Else
             ' The pre-bill leaves blank labelled lines for the tip and the customer's invoice
@@ -1001,7 +1001,7 @@ Public Class Cls_Impresion
             ClienteAdicionalSistema = ClienteAdicionalSistema & vbCrLf
             ClienteAdicionalSistema = ClienteAdicionalSistema & Chr(27) & Chr(97) & Chr(0) & Traduccion.Palabra("Propina") & " :" & vbCrLf & vbCrLf
 
-            ClienteAdicionalSistema = ClienteAdicionalSistema & Chr(27) & Chr(97) & Chr(0) & LineaDetalleFacutraY & vbCrLf
+            ClienteAdicionalSistema = ClienteAdicionalSistema & Chr(27) & Chr(97) & Chr(0) & LineaDetalleFacturaY & vbCrLf
             ClienteAdicionalSistema = ClienteAdicionalSistema & Chr(27) & Chr(97) & Chr(0) & _
                                                 Chr(27) & Chr(33) & Chr(1) & _
                                                 Chr(27) & Chr(45) & Chr(49) & _
@@ -1017,16 +1017,16 @@ Public Class Cls_Impresion
             traduccion_texto = traduccion_texto.Replace("é", Chr(27) & Chr(82) & Chr(0) & ChrW(130))
             ClienteAdicionalSistema = ClienteAdicionalSistema & Chr(27) & Chr(97) & Chr(0) & traduccion_texto & vbCrLf
 
-            ClienteAdicionalSistema = ClienteAdicionalSistema & Chr(27) & Chr(97) & Chr(0) & LineaDetalleFacutraY & vbCrLf
+            ClienteAdicionalSistema = ClienteAdicionalSistema & Chr(27) & Chr(97) & Chr(0) & LineaDetalleFacturaY & vbCrLf
 
             ClienteAdicionalSistema = ClienteAdicionalSistema & vbCrLf
         End If
 
         ' Footer rows always use ESC a justification, even in 80-column mode.
-        If Not RwEnbódio Is Nothing Then
-            If RwEnbódio.Length > 0 Then
+        If Not RwPie Is Nothing Then
+            If RwPie.Length > 0 Then
 
-                For Each row As DataRow In RwEnbódio
+                For Each row As DataRow In RwPie
 
                     Dim etiqueta As String = row("etiqueta").ToString.Trim
                     Dim valor As String = row("valor").ToString.Trim
@@ -1159,7 +1159,7 @@ Public Class Cls_Impresion
 
         Dim LargoCantidad As Integer
         Dim Enteros As Integer
-        Dim Decimaless As Double
+        Dim Decimales As Double
         Dim Dec, numero_str As String
         Dim Multi As Integer
         Dim CantidadDecimales As Integer
@@ -1167,7 +1167,7 @@ Public Class Cls_Impresion
         Dim Valor_Cant As Double
         LargoCantidad = Campos(0).Length
         Enteros = 0
-        Decimaless = 0
+        Decimales = 0
         Dec = ""
 
         ' If the quantity text holds both separators, "." wins. Only a single separator is
@@ -1181,8 +1181,8 @@ Public Class Cls_Impresion
             Enteros = CType(split_cantidad(0), Integer)
             CantidadDecimales = split_cantidad(1).Length
             Multi = 10 ^ CantidadDecimales
-            Decimaless = CType(split_cantidad(1), Integer) / Multi
-            Valor_Cant = Enteros + Decimaless
+            Decimales = CType(split_cantidad(1), Integer) / Multi
+            Valor_Cant = Enteros + Decimales
         End If
 
         Dim fractionPart As Double = Math.Round(Valor_Cant - Fix(Valor_Cant), 4)
@@ -1312,25 +1312,25 @@ Public Class Cls_Impresion
         Dim Comandas() As String = TMU_EscPOS_Comanda()
         Dim i As Integer
         Dim str As String = Chr(27) & Chr(33) & Chr(1)
-        Dim LineaBlancaFacutra As String
-        Dim strLN As String
+        Dim LineaBlancaFactura As String
+        Dim TextoMesa As String
         Dim Caja As String
-        LineaBlancaFacutra = ""
+        LineaBlancaFactura = ""
         i = 0
         For j = 1 To 40
-            LineaBlancaFacutra = LineaBlancaFacutra & Chr(196)
+            LineaBlancaFactura = LineaBlancaFactura & Chr(196)
         Next
-        Dim HoraA As String
+        Dim Avance As String
         ' The index must advance for every printer, including skipped ones, so it stays aligned
         ' with the array from TMU_EscPOS_Comanda.
         For Each cmd_impresora As String In ImpresoraComandas
             If Not Comandas(i) Is Nothing Then
                 Caja = ""
-                strLN = ""
+                TextoMesa = ""
                 If Mesa = "" Then
-                    strLN = ""
+                    TextoMesa = ""
                 Else
-                    strLN = "Mesa:" & Mesa
+                    TextoMesa = "Mesa:" & Mesa
                 End If
 
 
@@ -1338,11 +1338,11 @@ Public Class Cls_Impresion
                 ' Hour and minute are not zero-padded. For example, 9:05 prints as 9:5.
                 str = Chr(27) & "!" & Chr(1) & "Cliente   :" & Cliente & Chr(13) & Chr(10) & _
                         "Pedido Por:" & Caja & Chr(13) & Chr(10) & "Hora      :" & Now.Year & "-" & Now.Month & "-" & Now.Day & " " & Now.Hour & ":" & Now.Minute & _
-                        Chr(13) & Chr(10) & "Orden     :" & NroOrden & Space(8) & strLN & Chr(13) & Chr(10) & _
-                        LineaBlancaFacutra & Chr(13) & Chr(10) & "Cant" & Space(1) & "Producto" & Chr(13) & Chr(10) & LineaBlancaFacutra
+                        Chr(13) & Chr(10) & "Orden     :" & NroOrden & Space(8) & TextoMesa & Chr(13) & Chr(10) & _
+                        LineaBlancaFactura & Chr(13) & Chr(10) & "Cant" & Space(1) & "Producto" & Chr(13) & Chr(10) & LineaBlancaFactura
                 ' A 3.5 cm feed is one 2.4 cm step plus the 1.1 table entry.
-                HoraA = Desplazamiento(3.5)
-                SendStringToPrinter(cmd_impresora, Chr(27) & Chr(64) & str & Comandas(i) & HoraA)
+                Avance = Desplazamiento(3.5)
+                SendStringToPrinter(cmd_impresora, Chr(27) & Chr(64) & str & Comandas(i) & Avance)
 
             End If
             i = i + 1
@@ -1359,20 +1359,20 @@ Public Class Cls_Impresion
     Public Sub ImprimirTicketSalida()
         Dim Str As String = Chr(27) & Chr(33) & Chr(1)
 
-        Dim LineaBlancaFacutra As String = ""
+        Dim LineaBlancaFactura As String = ""
         Dim Caja As String
-        Dim strLN As String
-        Dim HoraA As String
+        Dim TextoMesa As String
+        Dim Avance As String
         For j = 1 To 40
-            LineaBlancaFacutra = LineaBlancaFacutra & Chr(196)
+            LineaBlancaFactura = LineaBlancaFactura & Chr(196)
         Next
 
         Caja = ""
-        strLN = ""
+        TextoMesa = ""
         If Mesa = "" Then
-            strLN = ""
+            TextoMesa = ""
         Else
-            strLN = "Mesa:" & Mesa
+            TextoMesa = "Mesa:" & Mesa
         End If
         Caja = Cajero
         Str = Chr(27) & "!" & Chr(1) & Chr(27) & "!" & Chr(1) & Chr(27) & "E" & Chr(49) & "Ticket de Salida" & Chr(13) & Chr(10) & _
@@ -1381,10 +1381,10 @@ Public Class Cls_Impresion
                   "Tarjeta   :" & NoTarjeta & Chr(13) & Chr(10) & _
                  "Hora      :" & Now.Year & "-" & Now.Month & "-" & Now.Day & " " & Now.Hour & ":" & Now.Minute & _
                  Chr(13) & Chr(10) & Chr(27) & "!" & Chr(1) & Chr(27) & "E" & Chr(49) & "Frase       :" & Frase_del_dia & Chr(27) & "!" & Chr(1) & Chr(13) & Chr(10) & _
-                LineaBlancaFacutra & Chr(27) & "!" & Chr(24) & "Personas  :" & NumeroPersonas & Chr(13) & Chr(10) & _
-                Chr(27) & "!" & Chr(1) & Chr(27) & "E" & Chr(49) & "Hombres     :" & Hombres & Chr(13) & Chr(10) & "Mujeres     :" & Mujeres & Chr(13) & Chr(10) & Chr(27) & "!" & Chr(1) & LineaBlancaFacutra
-        HoraA = Desplazamiento(3.5)
-        SendStringToPrinter(ImpresoraTicket, Chr(27) & Chr(64) & Str & HoraA)
+                LineaBlancaFactura & Chr(27) & "!" & Chr(24) & "Personas  :" & NumeroPersonas & Chr(13) & Chr(10) & _
+                Chr(27) & "!" & Chr(1) & Chr(27) & "E" & Chr(49) & "Hombres     :" & Hombres & Chr(13) & Chr(10) & "Mujeres     :" & Mujeres & Chr(13) & Chr(10) & Chr(27) & "!" & Chr(1) & LineaBlancaFactura
+        Avance = Desplazamiento(3.5)
+        SendStringToPrinter(ImpresoraTicket, Chr(27) & Chr(64) & Str & Avance)
     End Sub
     ''' <summary>
     ''' Sends the caller's closing text unchanged and always returns True.
@@ -1404,22 +1404,22 @@ Public Class Cls_Impresion
     Public Function TmuEscPosEgreso(ByVal valorEgreso As Double, ByVal detalle As String, ByVal Empleado As String) As String
         Dim TMU As New Conexiones.TMU
         Dim LineaDetalleFacturaX As String = ""
-        Dim LineaDetalleFacutraY As String = ""
+        Dim LineaDetalleFacturaY As String = ""
         Dim LineaBlanca As String = ""
-        Dim LineaBlancaFacutra As String = ""
+        Dim LineaBlancaFactura As String = ""
         Dim CantEspDetFacX As Integer = 12
         Dim Data As String
         For i = 1 To 40
             LineaDetalleFacturaX = LineaDetalleFacturaX & Chr(205)
-            LineaDetalleFacutraY = LineaDetalleFacutraY & Chr(196)
+            LineaDetalleFacturaY = LineaDetalleFacturaY & Chr(196)
         Next
         LineaDetalleFacturaX = Chr(27) & Chr(82) & Chr(0) & LineaDetalleFacturaX
         For i = 1 To CantEspDetFacX
             LineaBlanca = LineaBlanca & Chr(205)
-            LineaBlancaFacutra = LineaBlancaFacutra & Chr(196)
+            LineaBlancaFactura = LineaBlancaFactura & Chr(196)
         Next
         LineaBlanca = Chr(27) & Chr(82) & Chr(0) & LineaBlanca
-        LineaBlancaFacutra = Chr(27) & Chr(82) & Chr(0) & LineaBlancaFacutra
+        LineaBlancaFactura = Chr(27) & Chr(82) & Chr(0) & LineaBlancaFactura
         Data = ""
         Data = Data & Chr(27) & Chr(33) & Chr(1)
         Data = Data & Chr(27) & Chr(33) & Chr(24) & "Egreso de Efectivo" & Chr(27) & Chr(33) & Chr(1) & Chr(13) & Chr(10)
@@ -1433,7 +1433,7 @@ Public Class Cls_Impresion
         Data = Data & Chr(13) & Chr(10)
         Data = Data & Chr(13) & Chr(10)
         'Firma
-        Data = Data & "         " & LineaBlancaFacutra & LineaBlancaFacutra & Chr(13) & Chr(10)
+        Data = Data & "         " & LineaBlancaFactura & LineaBlancaFactura & Chr(13) & Chr(10)
         Data = Data & "                 " & Empleado & Chr(13) & Chr(10)
 
         Data = Data & Chr(13) & Chr(10)
@@ -1464,22 +1464,22 @@ Public Class Cls_Impresion
     Public Function TmuEscPosIngreso(ByVal valorEgreso As Double, ByVal detalle As String, ByVal Empleado As String) As String
         Dim TMU As New Conexiones.TMU
         Dim LineaDetalleFacturaX As String = ""
-        Dim LineaDetalleFacutraY As String = ""
+        Dim LineaDetalleFacturaY As String = ""
         Dim LineaBlanca As String = ""
-        Dim LineaBlancaFacutra As String = ""
+        Dim LineaBlancaFactura As String = ""
         Dim CantEspDetFacX As Integer = 12
         Dim Data As String
         For i = 1 To 40
             LineaDetalleFacturaX = LineaDetalleFacturaX & Chr(205)
-            LineaDetalleFacutraY = LineaDetalleFacutraY & Chr(196)
+            LineaDetalleFacturaY = LineaDetalleFacturaY & Chr(196)
         Next
         LineaDetalleFacturaX = Chr(27) & Chr(82) & Chr(0) & LineaDetalleFacturaX
         For i = 1 To CantEspDetFacX
             LineaBlanca = LineaBlanca & Chr(205)
-            LineaBlancaFacutra = LineaBlancaFacutra & Chr(196)
+            LineaBlancaFactura = LineaBlancaFactura & Chr(196)
         Next
         LineaBlanca = Chr(27) & Chr(82) & Chr(0) & LineaBlanca
-        LineaBlancaFacutra = Chr(27) & Chr(82) & Chr(0) & LineaBlancaFacutra
+        LineaBlancaFactura = Chr(27) & Chr(82) & Chr(0) & LineaBlancaFactura
         Data = ""
         Data = Data & Chr(27) & Chr(64) & Chr(27) & Chr(33) & Chr(1)
         Data = Data & Chr(27) & Chr(33) & Chr(24) & "Ingreso de Efectivo" & Chr(27) & Chr(33) & Chr(1) & Chr(13) & Chr(10)
@@ -1492,7 +1492,7 @@ Public Class Cls_Impresion
         Data = Data & Chr(13) & Chr(10)
         Data = Data & Chr(13) & Chr(10)
         'Firma
-        Data = Data & "         " & LineaBlancaFacutra & LineaBlancaFacutra & Chr(13) & Chr(10)
+        Data = Data & "         " & LineaBlancaFactura & LineaBlancaFactura & Chr(13) & Chr(10)
         Data = Data & "                 " & Empleado & Chr(13) & Chr(10)
 
         Data = Data & Chr(13) & Chr(10)
@@ -1527,7 +1527,7 @@ Public Class Cls_Impresion
         Dim Nota() As String = Nothing
         ReDim Comanda(ImpresoraComandas.Count - 1)
         ReDim Nota(ImpresoraComandas.Count - 1)
-        Dim SgR As Integer = 4
+        Dim AnchoCantidad As Integer = 4
         Dim Espacios As String = Space(8)
 
         ' Each call loads the size symbols once, before any items are processed.
@@ -1535,14 +1535,14 @@ Public Class Cls_Impresion
         ' The symbol table is indexed by Tamaño as a position, not as an id. Index 0 is empty, and
         ' index k holds the symbol of the k-th size row ordered by id. A Tamaño beyond the row
         ' count throws.
-        Dim arrei(ds_tamanos.Tables("tam").Rows.Count) As String
-        arrei(0) = ""
-        Dim iii As Integer = 0
+        Dim SimbolosTamanos(ds_tamanos.Tables("tam").Rows.Count) As String
+        SimbolosTamanos(0) = ""
+        Dim indice As Integer = 0
         For Each row As DataRow In ds_tamanos.Tables(0).Rows
             Dim simbologia As String
-            iii = iii + 1
+            indice = indice + 1
             If row("simbolo") Is DBNull.Value Then simbologia = "" Else simbologia = row("simbolo")
-            arrei(iii) = simbologia
+            SimbolosTamanos(indice) = simbologia
         Next
 
         Dim LargoAlinea As Integer = 21
@@ -1554,8 +1554,8 @@ Public Class Cls_Impresion
         For Each pedi As Controles.FormuladoCompuesto In PedidosRealizados.Pedidos
             Dim cantidad As Double = CType(pedi, Controles.FormuladoSimple).Cantidad
             Dim derecha0 As String = Mid(CType(pedi, Controles.FormuladoSimple).Formulado.ToUpper, 1, LargoAlinea)
-            If arrei(CType(pedi, Controles.FormuladoSimple).Tamaño) <> "" Then
-                derecha0 = derecha0 & " (" & arrei(CType(pedi, Controles.FormuladoSimple).Tamaño) & ")"
+            If SimbolosTamanos(CType(pedi, Controles.FormuladoSimple).Tamaño) <> "" Then
+                derecha0 = derecha0 & " (" & SimbolosTamanos(CType(pedi, Controles.FormuladoSimple).Tamaño) & ")"
             End If
 
             Dim derecha As String = Mid(CType(pedi, Controles.FormuladoSimple).Formulado, 1, LargoAlinea)
@@ -1585,15 +1585,15 @@ Public Class Cls_Impresion
                 ind = ind + 1
                 ' ChrW(64 + ind) gives A for the first composite item, B for the second, and so
                 ' on.
-                Pedido = cantidad & Space(SgR - cantidad.ToString.Trim.Length) & derecha.Trim & " [" & ChrW(64 + ind) & "]"
+                Pedido = cantidad & Space(AnchoCantidad - cantidad.ToString.Trim.Length) & derecha.Trim & " [" & ChrW(64 + ind) & "]"
                 detalle = detalle & Pedido & vbCrLf
                 For Each Agre As Controles.FormuladoSimple In CType(pedi, Controles.FormuladoCompuesto).Agredados
                     Dim Nombre_agregado As String = Agre.Formulado
-                    If arrei(Agre.Tamaño) <> "" Then
-                        Nombre_agregado = Nombre_agregado & " (" & arrei(Agre.Tamaño) & ")"
+                    If SimbolosTamanos(Agre.Tamaño) <> "" Then
+                        Nombre_agregado = Nombre_agregado & " (" & SimbolosTamanos(Agre.Tamaño) & ")"
                     End If
                     For Each comandera As Integer In Agre.Comanderas
-                        Comanda(comandera - 1) = Comanda(comandera - 1) & Space(SgR - cantidad.ToString.Trim.Length) & " --> " & Nombre_agregado.Trim & vbCrLf
+                        Comanda(comandera - 1) = Comanda(comandera - 1) & Space(AnchoCantidad - cantidad.ToString.Trim.Length) & " --> " & Nombre_agregado.Trim & vbCrLf
                     Next
                 Next
                 Dim Nota_x As String = ""
@@ -1650,7 +1650,7 @@ Public Class Cls_Impresion
                 Next
 
             ElseIf CType(pedi, Controles.FormuladoCompuesto).Compuesto And CType(pedi, Controles.FormuladoSimple).Pizza = 1 Then
-                Pedido = cantidad & Space(SgR - cantidad.ToString.Trim.Length) & derecha.Trim
+                Pedido = cantidad & Space(AnchoCantidad - cantidad.ToString.Trim.Length) & derecha.Trim
                 detalle = detalle & Pedido & vbCrLf
                 Dim Agre As String = ""
                 For Each Agres As Controles.FormuladoSimple In CType(pedi, Controles.FormuladoCompuesto).Agredados
@@ -1731,7 +1731,7 @@ Public Class Cls_Impresion
                 Next
 
             Else
-                Pedido = cantidad & Space(SgR - cantidad.ToString.Trim.Length) & derecha.Trim
+                Pedido = cantidad & Space(AnchoCantidad - cantidad.ToString.Trim.Length) & derecha.Trim
                 detalle = detalle & Pedido & vbCrLf
                 If CType(pedi, Controles.FormuladoSimple).Notas.Count > 0 Then
                     Pedido = ""
