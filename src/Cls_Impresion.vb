@@ -1129,32 +1129,32 @@ Public Class Cls_Impresion
     ''' 4+21+7+8 = 40.
     ''' </summary>
     Private Function Linea(ByVal Campos As List(Of String)) As String
-        Dim Ancho_Cant As Integer = 7
+        Dim Ancho_Total As Integer = 7
         Dim Ancho_Precio As Integer = 7
-        Dim Ancho_Val As Integer = 3
-        Dim Ancho_pro As Integer = 40 - (3 + Ancho_Cant + Ancho_Precio + Ancho_Val)
+        Dim Ancho_Cant As Integer = 3
+        Dim Ancho_pro As Integer = 40 - (3 + Ancho_Total + Ancho_Precio + Ancho_Cant)
         Dim ValorCant As String = ""
-        Dim ValorUni As String = ""
-        Dim Formulado As String = ""
+        Dim ValorProducto As String = ""
+        Dim ValorPrecio As String = ""
         Dim ValorTotal As String = ""
         Dim Result As String = ""
         Dim CantidadEspacioLinea As Integer = 0
 
-        Dim LargoValCant As Integer = Campos(3).Trim.Length
-        If LargoValCant > Ancho_Cant Then
-            CantidadEspacioLinea = CantidadEspacioLinea + (LargoValCant - Ancho_Cant)
+        Dim LargoTotal As Integer = Campos(3).Trim.Length
+        If LargoTotal > Ancho_Total Then
+            CantidadEspacioLinea = CantidadEspacioLinea + (LargoTotal - Ancho_Total)
             ValorTotal = " " & Campos(3).Trim
         Else
-            Dim Esp As String = Space(Ancho_Cant - LargoValCant)
+            Dim Esp As String = Space(Ancho_Total - LargoTotal)
             ValorTotal = " " & Esp & Campos(3).Trim
         End If
-        Dim LargoFomulado As Integer = Campos(2).Trim.Length
-        If LargoFomulado > Ancho_Precio Then
-            CantidadEspacioLinea = CantidadEspacioLinea + (LargoFomulado - Ancho_Precio)
-            Formulado = Campos(2).Trim
+        Dim LargoPrecio As Integer = Campos(2).Trim.Length
+        If LargoPrecio > Ancho_Precio Then
+            CantidadEspacioLinea = CantidadEspacioLinea + (LargoPrecio - Ancho_Precio)
+            ValorPrecio = Campos(2).Trim
         Else
-            Dim Esp As String = Space(Ancho_Precio - LargoFomulado)
-            Formulado = Esp & Campos(2).Trim
+            Dim Esp As String = Space(Ancho_Precio - LargoPrecio)
+            ValorPrecio = Esp & Campos(2).Trim
         End If
 
         Dim LargoCantidad As Integer
@@ -1198,12 +1198,12 @@ Public Class Cls_Impresion
         End If
         LargoCantidad = numero_str.Trim.Length
 
-        If LargoCantidad > Ancho_Val Then
-            CantidadEspacioLinea = CantidadEspacioLinea + (LargoCantidad - Ancho_Val)
+        If LargoCantidad > Ancho_Cant Then
+            CantidadEspacioLinea = CantidadEspacioLinea + (LargoCantidad - Ancho_Cant)
             ValorCant = numero_str & " "
         Else
 
-            Dim Esp As String = Space(Ancho_Val - LargoCantidad)
+            Dim Esp As String = Space(Ancho_Cant - LargoCantidad)
             ValorCant = numero_str & Esp & " "
         End If
 
@@ -1211,14 +1211,14 @@ Public Class Cls_Impresion
         ' Only the description is truncated. Price, total and quantity wider than their columns
         ' push the rest of the line right instead.
         If LargoProducto > Ancho_pro Then
-            ValorUni = Campos(1).Substring(0, Ancho_pro) & " "
+            ValorProducto = Campos(1).Substring(0, Ancho_pro) & " "
         Else
             Dim esp As String = Space(Ancho_pro - LargoProducto)
-            ValorUni = Campos(1).Trim & esp & " "
+            ValorProducto = Campos(1).Trim & esp & " "
         End If
 
 
-        Result = ValorCant & ValorUni & Formulado & ValorTotal
+        Result = ValorCant & ValorProducto & ValorPrecio & ValorTotal
         Return Result
     End Function
 
