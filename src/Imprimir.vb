@@ -7,7 +7,6 @@ Public Class Imprimir
     ''' Rebuilt on every print call, so tickets from a previous call are never printed again.
     ''' </summary>
     Dim MultiplesPedidos As List(Of Controles.PedidosMenu)
-    Dim Pedido_Orignal As Controles.PedidosMenu
     Public PedidosRealizados As New Controles.PedidosMenu
     Public Property IdCliente As Long = 1
     Public Property TipoDescuentoGlobal As Controles.Enumerados.Tipo_Descuento
@@ -292,7 +291,6 @@ Public Class Imprimir
                     Dim ItemPedido As New Entidades.SubTotales
                     ItemPedido.Nombre = Row.Item("nombre")
                     ItemPedido.NombreFijo = Row.Item("nombre")
-                    ItemPedido.Nombre = Row.Item("nombre")
                     ItemPedido.Valor = Row.Item("total")
                     ItemPedido.Negativo = False
                     ' A sumar value of 0 marks the row as not added to the total.
@@ -312,26 +310,26 @@ Public Class Imprimir
     ''' </summary>
     Public Function AgregarDescuentoPor(ByVal ValorDescPor As Double, ByVal TipoDes As Controles.Enumerados.DescuentoSobre, ByVal Pedidos As Controles.PedidosMenu) As List(Of Entidades.SubTotales)
         Dim SubTotalesList As New List(Of Entidades.SubTotales)
-        Dim dsnest As DataSet
-        Dim dv As DataSet
+        Dim dsSubTotales As DataSet
+        Dim dsImpuestos As DataSet
         Dim IdImp As Long
         Dim SumaTotal As Double = Pedidos.SubtotalNeto
         Dim por As Double = 1 - ValorDescPor / 100
-        Dim NesFormuladosCodnt As String = ""
+        Dim CondicionFormulados As String = ""
         For Each item As Controles.FormuladoSimple In Pedidos.Pedidos
-            NesFormuladosCodnt += "fi.id_formulado=" & item.IdFormulado & " or "
+            CondicionFormulados += "fi.id_formulado=" & item.IdFormulado & " or "
         Next
-        NesFormuladosCodnt = NesFormuladosCodnt.Substring(0, NesFormuladosCodnt.Length - 3)
-        Dim sql As String = "select * from formulados_impuestos fi, impuestos i where i.id=fi.id_impuesto and fi.activo=true and (" & NesFormuladosCodnt & ")"
-        Dim SqlImp As String = "select id_impuesto from formulados_impuestos fi, impuestos i where i.id=fi.id_impuesto and fi.activo=true and (" & NesFormuladosCodnt & ")" & "  group by id_impuesto"
+        CondicionFormulados = CondicionFormulados.Substring(0, CondicionFormulados.Length - 3)
+        Dim sql As String = "select * from formulados_impuestos fi, impuestos i where i.id=fi.id_impuesto and fi.activo=true and (" & CondicionFormulados & ")"
+        Dim SqlImp As String = "select id_impuesto from formulados_impuestos fi, impuestos i where i.id=fi.id_impuesto and fi.activo=true and (" & CondicionFormulados & ")" & "  group by id_impuesto"
         ' Both queries are sent together and fill two tables: "impgrp" holds one row per tax id
         ' and "impu" holds the tax rows per formulado.
-        dv = (New cls_conexion).Ds(SqlImp, sql, "impgrp", "impu")
+        dsImpuestos = (New cls_conexion).Ds(SqlImp, sql, "impgrp", "impu")
         Dim strSql As String = ""
-        For Each iim As DataRow In dv.Tables("impgrp").Rows
+        For Each FilaGrupo As DataRow In dsImpuestos.Tables("impgrp").Rows
             Dim rws() As DataRow
-            rws = dv.Tables("impu").Select("id_impuesto=" & iim.Item("id_impuesto"))
-            IdImp = iim.Item("id_impuesto")
+            rws = dsImpuestos.Tables("impu").Select("id_impuesto=" & FilaGrupo.Item("id_impuesto"))
+            IdImp = FilaGrupo.Item("id_impuesto")
             Dim TotDescPor As Double = 0
             Dim SumTotalCalc As Double = 0
             For Each row As DataRow In rws
@@ -453,21 +451,21 @@ Public Class Imprimir
         ' Grouping by nombre merges rows that share a name and sums their totals, so a tax applied
         ' to several items prints as one line. The fixed rows sort -3, -2, -1 among themselves.
         strSql = "Select Max(nombre) as nombre , sum(total) as total,max(orden) as orden,max(sumar) as sumar from (" & strSql & ") as foo group by nombre order by orden "
-        dsnest = (New cls_conexion).Ds(strSql, "subtotales")
+        dsSubTotales = (New cls_conexion).Ds(strSql, "subtotales")
         SubTotalesList.Clear()
-        For Each item As Object In dsnest.Tables("subtotales").Rows
-            Dim sub_K As New Entidades.SubTotales
-            sub_K.Nombre = item("Nombre")
-            sub_K.NombreFijo = item("Nombre")
+        For Each item As Object In dsSubTotales.Tables("subtotales").Rows
+            Dim subTot As New Entidades.SubTotales
+            subTot.Nombre = item("Nombre")
+            subTot.NombreFijo = item("Nombre")
             ' The discount rows keep the fixed names that internal invoices print and sum.
-            If sub_K.Nombre.StartsWith("Descuento (") Then sub_K.NombreFijo = "Descuento"
-            If sub_K.Nombre = "Subtotal-Descuento" Then sub_K.NombreFijo = "SubTotalDescuento"
+            If subTot.Nombre.StartsWith("Descuento (") Then subTot.NombreFijo = "Descuento"
+            If subTot.Nombre = "Subtotal-Descuento" Then subTot.NombreFijo = "SubTotalDescuento"
             ' With no discount, the SubTotal row is forced to be summed whatever the query
             ' returned.
-            If sub_K.NombreFijo = "SubTotal" And ValorDescPor = 0 Then sub_K.NoSumar = False Else sub_K.NoSumar = item("sumar")
-            sub_K.Negativo = False
-            sub_K.Valor = item("total")
-            SubTotalesList.Add(sub_K)
+            If subTot.NombreFijo = "SubTotal" And ValorDescPor = 0 Then subTot.NoSumar = False Else subTot.NoSumar = item("sumar")
+            subTot.Negativo = False
+            subTot.Valor = item("total")
+            SubTotalesList.Add(subTot)
         Next
         ' Sets a global flag as a side effect, which other code can read after this call.
         If Not ValorDescPor = 0 Then mod_variablesglobales.Con_Descuento = True Else mod_variablesglobales.Con_Descuento = False
