@@ -453,13 +453,13 @@ Public Class Cls_Impresion
             dtP.Columns.Add("espacios", GetType(Int32))
 
             RW = dtP.NewRow
-            RW.Item(0) = Convert.ToInt32("0")
+            RW("id") = 0
             RW("etiqueta") = ""
             RW("valor") = "Precuenta"
             RW("formato_etiqueta") = 0
             RW("formato_valor") = 4
-            RW("orden_tmu") = "1"
-            RW(6) = True
+            RW("orden_tmu") = 1
+            RW("encabezado") = True
             RW("tabla_id") = 2
             RW("alineacion") = 1
             RW("retorno") = False
@@ -495,8 +495,6 @@ Public Class Cls_Impresion
 
             Dim etqt As String = ""
             Dim vlr As String = ""
-            If EsFacturaInterna Then
-            End If
 
             '' Impresión de encabezados de la factura
             For Each row As DataRow In RwEncabezado
@@ -1402,7 +1400,6 @@ Public Class Cls_Impresion
     ''' is enabled.
     ''' </summary>
     Public Function TmuEscPosEgreso(ByVal valorEgreso As Double, ByVal detalle As String, ByVal Empleado As String) As String
-        Dim TMU As New Conexiones.TMU
         Dim LineaDetalleFacturaX As String = ""
         Dim LineaDetalleFacturaY As String = ""
         Dim LineaBlanca As String = ""
@@ -1462,7 +1459,6 @@ Public Class Cls_Impresion
     ''' Cash-in slip in the same layout as the cash-out slip.
     ''' </summary>
     Public Function TmuEscPosIngreso(ByVal valorEgreso As Double, ByVal detalle As String, ByVal Empleado As String) As String
-        Dim TMU As New Conexiones.TMU
         Dim LineaDetalleFacturaX As String = ""
         Dim LineaDetalleFacturaY As String = ""
         Dim LineaBlanca As String = ""
@@ -1655,7 +1651,6 @@ Public Class Cls_Impresion
                 Dim Agre As String = ""
                 For Each Agres As Controles.FormuladoSimple In CType(pedi, Controles.FormuladoCompuesto).Agredados
 
-                    Dim AgredadoFormulado As String = Agres.Formulado
                     Dim precio As Double = 0
                     ' Add-ons are marked by Poscion: 0 uses "<-", 2 uses "->", and anything else
                     ' uses "<->". Non-added items print only their name or quantity.
